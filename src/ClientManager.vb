@@ -18,7 +18,7 @@ Public Class ClientManager
             _Client = client
             _ID = ID
             _ClientList = ClientList
-            _Client.Client.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.KeepAlive, True)
+            _Client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, True)
         Catch ex As Exception
             EventLogWriter("Exception in New() Client: " & ex.Message, EventLogEntryType.Error)
         End Try

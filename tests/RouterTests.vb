@@ -87,6 +87,7 @@ Public Class RouterTests
                           Return entries.Contains("Exception in client connect.")
                       End Function)
             Assert.Contains("Source: PhoneServiceRouter", entries)
+            Assert.DoesNotContain("Exception in New() Client", entries)
 
             Send(erin, "CALL;erin;again")
             Assert.Equal("CALL;erin;again", Receive(erin))
