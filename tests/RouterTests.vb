@@ -81,7 +81,9 @@ Public Class RouterTests
             Dim entries As String = ""
             WaitUntil(Function()
                           entries = ""
-                          For Each file As String In Directory.GetFiles(Path.Combine(_Service.LogFolder, "Application"))
+                          Dim folder As String = Path.Combine(_Service.LogFolder, "Application")
+                          If Not Directory.Exists(folder) Then Return False
+                          For Each file As String In Directory.GetFiles(folder)
                               entries &= IO.File.ReadAllText(file)
                           Next
                           Return entries.Contains("Exception in client connect.")
