@@ -45,7 +45,7 @@ Public Class ClientManager
         Finally
             Try
                 _Client.Close()
-                _ClientList.Remove(_ID)
+                If _ClientList(_ID) Is _Client Then _ClientList.Remove(_ID)
                 MyThread.Abort()
             Catch ex As Exception
 
@@ -55,22 +55,27 @@ Public Class ClientManager
 
     Public Sub SendString()
         Dim s() As String
+        Dim bWriter As BinaryWriter
         Try
             Dim instr As String = _Queue.Dequeue
-            Dim destClient As New TcpClient
+            Dim destClient As TcpClient
             s = instr.Split(";"c)
             If s(0) = "INFO" Then
                 _ID = s(1)
-                _ClientList.Add(_ID, _Client)
+                _ClientList(_ID) = _Client
             ElseIf Not s(1) = "" Then
                 destClient = _ClientList(s(1))
                 If Not destClient Is Nothing Then
-                    bWriter = New BinaryWriter(destClient.GetStream())
+                    SyncLock destClient
+                        bWriter = New BinaryWriter(destClient.GetStream())
 
-                    bWriter.Write(instr)
+                        bWriter.Write(instr)
+                    End SyncLock
                 Else
-                    bWriter = New BinaryWriter(_Client.GetStream)
-                    bWriter.Write("NOTCONNECTED")
+                    SyncLock _Client
+                        bWriter = New BinaryWriter(_Client.GetStream)
+                        bWriter.Write("NOTCONNECTED")
+                    End SyncLock
 
                 End If
             End If

@@ -95,4 +95,32 @@ Public Class RouterTests
             Assert.Equal("CALL;erin;again", Receive(erin))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ConcurrentMessagesArriveWholeAtTheirOwnClients()
+        Dim body As New String("z"c, 20000)
+        Using lena As TcpClient = Register(80, "lena"), mike As TcpClient = Register(8080, "mike"), nina As TcpClient = Register(8080, "nina")
+            For i As Integer = 1 To 50
+                Send(lena, "CALL;mike;" & body)
+                Send(lena, "CALL;nina;" & body)
+            Next
+            For i As Integer = 1 To 50
+                Assert.Equal("CALL;mike;" & body, Receive(mike))
+                Assert.Equal("CALL;nina;" & body, Receive(nina))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReconnectedIdReceivesOnItsNewConnection()
+        Using kate As TcpClient = Register(80, "kate"), oldPhone As TcpClient = Register(80, "phone"), newPhone As New TcpClient("127.0.0.1", 8080)
+            newPhone.ReceiveTimeout = 10000
+            Send(newPhone, "INFO;phone")
+            WaitUntil(Function() newPhone.Client.LocalEndPoint.Equals(_Service._Clients("phone").Client.RemoteEndPoint))
+            oldPhone.Close()
+            Threading.Thread.Sleep(500)
+            Send(kate, "CALL;phone;x")
+            Assert.Equal("CALL;phone;x", Receive(newPhone))
+        End Using
+    End Sub
 End Class
