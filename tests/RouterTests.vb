@@ -39,7 +39,7 @@ Public Class RouterTests
         Dim client As New TcpClient("127.0.0.1", port)
         client.ReceiveTimeout = 10000
         Send(client, "INFO;" & id)
-        WaitUntil(Function() _Service._Clients.ContainsKey(id))
+        WaitUntil(Function() client.Client.LocalEndPoint.Equals(_Service._Clients(id)?.Client.RemoteEndPoint))
         Return client
     End Function
 
@@ -113,10 +113,7 @@ Public Class RouterTests
 
     <Fact>
     Public Sub ReconnectedIdReceivesOnItsNewConnection()
-        Using kate As TcpClient = Register(80, "kate"), oldPhone As TcpClient = Register(80, "phone"), newPhone As New TcpClient("127.0.0.1", 8080)
-            newPhone.ReceiveTimeout = 10000
-            Send(newPhone, "INFO;phone")
-            WaitUntil(Function() newPhone.Client.LocalEndPoint.Equals(_Service._Clients("phone").Client.RemoteEndPoint))
+        Using kate As TcpClient = Register(80, "kate"), oldPhone As TcpClient = Register(80, "phone"), newPhone As TcpClient = Register(8080, "phone")
             oldPhone.Close()
             Threading.Thread.Sleep(500)
             Send(kate, "CALL;phone;x")
