@@ -29,7 +29,6 @@ Public Class ClientManager
         Try
             While _Client.Connected
                 Dim aStream As NetworkStream = _Client.GetStream()
-                Dim bWriter As New BinaryWriter(aStream)
                 Dim bReader As New BinaryReader(aStream)
                 instr = bReader.ReadString
 

@@ -5,7 +5,6 @@ Module ModGeneral
             If Not EventLog.SourceExists("PhoneServiceRouter") Then
                 EventLog.CreateEventSource("PhoneServiceRouter", "Application")
             End If
-            Dim alog As EventLog = New EventLog("Application")
             EventLog.WriteEntry("PhoneServiceRouter", Message, Type)
         Catch ex As Exception
 
